@@ -72,15 +72,15 @@ Public Class prefs
                     xml.XmlResolver = Nothing 'do not resolve external entities
                     xml.Load(File) 'Loads the XML to memory
                     ' A file with no root or an empty root makes root or root.FirstChild Nothing.
-                    ' The resulting exception is swallowed and no preferences are loaded.
+                    ' The resulting exception reaches the caller and no preferences are loaded.
                     Dim root As System.Xml.XmlNode = xml.DocumentElement 'finds the first child.  This can be any name because it was defined by the program.
                     root = root.FirstChild 'technically this is the document frame, but keep loading until we get down to the end product configuration data.
                     Dim children As System.Xml.XmlNodeList = root.ChildNodes 'this is the actual data.
                     Dim a As Integer
                     ' Entries are read as pairs: a key element followed by its typed value
                     ' element. Every child node counts, so the dict must hold only those elements.
-                    ' An odd count makes children(a + 1) throw, and the empty Catch then ends
-                    ' loading quietly, keeping the entries read so far.
+                    ' An odd count makes children(a + 1) Nothing, and the exception that follows
+                    ' ends loading and reaches the caller; the entries read so far are kept.
                     For a = 0 To children.Count - 1 Step 2
                         Dim child As System.Xml.XmlNode = children(a)
                         Dim childtype As System.Xml.XmlNode = children(a + 1)
@@ -112,7 +112,7 @@ Public Class prefs
             End If
 
         Catch ex As Exception
-
+            Throw 'a later Save would otherwise overwrite the file with what was read so far
         End Try
 
     End Sub

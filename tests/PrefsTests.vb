@@ -116,21 +116,21 @@ Public Class PrefsTests
     End Sub
 
     <Fact>
-    Public Sub LoadStopsQuietlyAtABrokenEntryAndKeepsWhatItRead()
+    Public Sub LoadStopsAtABrokenEntryWithAnErrorAndKeepsWhatItRead()
         Dim Pref As New prefs
         Pref.Add("Late", "default")
-        Pref.Load(PlistFile("<key>First</key><string>one</string><key>Big</key><integer>99999999999</integer>" &
-                            "<key>Late</key><string>two</string>"))
+        Assert.Throws(Of OverflowException)(Sub() Pref.Load(PlistFile("<key>First</key><string>one</string><key>Big</key><integer>99999999999</integer>" &
+                                                                      "<key>Late</key><string>two</string>")))
         Assert.Equal("one", Pref("First"))
         Assert.Equal("default", Pref("Late"))
         Assert.False(Pref.ContainsKey("Big"))
-        Pref.Load(PlistFile("<key>Second</key><string>two</string><key>Odd</key>"))
+        Assert.Throws(Of NullReferenceException)(Sub() Pref.Load(PlistFile("<key>Second</key><string>two</string><key>Odd</key>")))
         Assert.Equal("two", Pref("Second"))
         Dim NoRoot As String = PlistFile("")
         System.IO.File.WriteAllText(NoRoot, "<?xml version=""1.0""?>")
-        Pref.Load(NoRoot)
+        Assert.Throws(Of System.Xml.XmlException)(Sub() Pref.Load(NoRoot))
         System.IO.File.WriteAllText(NoRoot, "<plist/>")
-        Pref.Load(NoRoot)
+        Assert.Throws(Of NullReferenceException)(Sub() Pref.Load(NoRoot))
         Assert.Equal(3, Pref.Count)
     End Sub
 
