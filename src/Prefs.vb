@@ -208,8 +208,9 @@ Public Class prefs
             For Each baseobj As KeyValuePair(Of String, Object) In Me
                 Dim basename As String = baseobj.Key
                 Dim baseval As Object = baseobj.Value
-                ' The key is written before the value type is checked. Every key needs exactly one
-                ' value element after it to keep Load's pairing aligned.
+                ' The key is written before the value type is checked, and taken out again for a type
+                ' with no value element. Every key needs exactly one value element after it to keep
+                ' Load's pairing aligned.
                 Dim el1 As System.Xml.XmlNode = topdic.AppendChild(xml.CreateElement("key"))
                 el1.AppendChild(xml.CreateTextNode(basename))
                 ' The match uses the runtime type name. List(Of Integer) shows up as
@@ -234,6 +235,7 @@ Public Class prefs
                         SaveDictionaryString(topdic, xml, CType(baseval, Dictionary(Of String, String)))
                     Case Else
                         MsgBox("Unknown Preference Type: " & baseval.GetType.ToString)
+                        topdic.RemoveChild(el1)
                 End Select
             Next
             ' This overwrites the whole file with the current contents. I/O errors reach the
