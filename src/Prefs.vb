@@ -218,21 +218,21 @@ Public Class prefs
                 ' Nothing value throws here, and Save has no Try.
                 Select Case baseval.GetType.ToString
                     Case "System.Boolean"
-                        SaveBoolean(topdic, xml, CBool(baseval))
+                        SaveBoolean(topdic, xml, baseval)
                     Case "System.Int32"
-                        SaveInteger(topdic, xml, CInt(baseval))
+                        SaveInteger(topdic, xml, baseval)
                     Case "System.Integer"
-                        SaveInteger(topdic, xml, CInt(baseval))
+                        SaveInteger(topdic, xml, baseval)
                     Case "System.String"
-                        SaveString(topdic, xml, CStr(baseval))
+                        SaveString(topdic, xml, baseval)
                     Case "System.Drawing.Point"
-                        SavePoint(topdic, xml, CType(baseval, Drawing.Point))
+                        SavePoint(topdic, xml, baseval)
                     Case "System.Collections.Generic.List`1[System.String]"
-                        SaveListString(topdic, xml, CType(baseval, List(Of String)))
+                        SaveListString(topdic, xml, baseval)
                     Case "System.Collections.Generic.List`1[System.Int32]"
-                        SaveListInteger(topdic, xml, CType(baseval, List(Of Integer)))
+                        SaveListInteger(topdic, xml, baseval)
                     Case "System.Collections.Generic.Dictionary`2[System.String,System.String]"
-                        SaveDictionaryString(topdic, xml, CType(baseval, Dictionary(Of String, String)))
+                        SaveDictionaryString(topdic, xml, baseval)
                     Case Else
                         MsgBox("Unknown Preference Type: " & baseval.GetType.ToString)
                         topdic.RemoveChild(el1)
