@@ -245,8 +245,8 @@ Public Class prefs
     End Sub
 
     'Save dictionary of string
-    Private Sub SaveDictionaryString(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Dictionary(Of String, String))
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("dictionarystring")) 'this is the key type
+    Private Sub SaveDictionaryString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Dictionary(Of String, String))
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("dictionarystring")) 'this is the key type
         For Each basekey As KeyValuePair(Of String, String) In Value
             Dim basename As String = basekey.Key
             Dim baseval As String = basekey.Value
@@ -259,8 +259,8 @@ Public Class prefs
     End Sub
 
     'Save list Of string
-    Private Sub SaveListString(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal value As List(Of String))
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("liststring")) 'this is the key type
+    Private Sub SaveListString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal value As List(Of String))
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("liststring")) 'this is the key type
         For a As Integer = 0 To value.Count - 1
             SaveString(keyrep, xml, value(a))
         Next
@@ -268,8 +268,8 @@ Public Class prefs
     End Sub
 
     'Save list Of integer
-    Private Sub SaveListInteger(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal value As List(Of Integer))
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("listinteger")) 'this is the key type
+    Private Sub SaveListInteger(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal value As List(Of Integer))
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("listinteger")) 'this is the key type
         For a As Integer = 0 To value.Count - 1
             SaveInteger(keyrep, xml, value(a))
         Next
@@ -277,8 +277,8 @@ Public Class prefs
     End Sub
 
     'Generate a boolean saving
-    Private Sub SaveBoolean(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Boolean)
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("boolean")) 'this is the key type
+    Private Sub SaveBoolean(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Boolean)
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("boolean")) 'this is the key type
         If Value = True Then
             keyrep.AppendChild(xml.CreateTextNode("true"))
         Else
@@ -287,22 +287,22 @@ Public Class prefs
     End Sub
 
     'generate an integer saving
-    Private Sub SaveInteger(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Integer)
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("integer")) 'this is the key type
+    Private Sub SaveInteger(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Integer)
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("integer")) 'this is the key type
         ' Str puts a leading space before non-negative numbers: 7 becomes " 7", while -7 becomes
         ' "-7". LoadInteger reads both back.
         keyrep.AppendChild(xml.CreateTextNode(Str(Value)))
     End Sub
 
     'Generate a string saving
-    Private Sub SaveString(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As String)
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("string")) 'this is the key type
+    Private Sub SaveString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As String)
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("string")) 'this is the key type
         keyrep.AppendChild(xml.CreateTextNode(Value))
     End Sub
 
     'Generate a system.drawing.point saving
-    Private Sub SavePoint(ByVal child As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Point)
-        Dim keyrep As System.Xml.XmlNode = child.AppendChild(xml.CreateElement("point")) 'this is the key type
+    Private Sub SavePoint(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Point)
+        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("point")) 'this is the key type
         ' With values 10 and -5 this writes " 10,-5", which LoadPoint splits on the comma.
         keyrep.AppendChild(xml.CreateTextNode(Str(Value.X) & "," & Str(Value.Y)))
     End Sub
