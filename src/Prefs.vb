@@ -201,9 +201,9 @@ Public Class prefs
         If File <> "" Then
             Dim xml As New System.Xml.XmlDocument
             xml.AppendChild(xml.CreateXmlDeclaration("1.0", "UTF-8", ""))
-            Dim te As System.Xml.XmlElement = xml.CreateElement("plist")
-            te.SetAttribute("version", "1.0")
-            Dim TopElement As System.Xml.XmlNode = xml.AppendChild(te)
+            Dim TopElement As System.Xml.XmlElement = xml.CreateElement("plist")
+            TopElement.SetAttribute("version", "1.0")
+            xml.AppendChild(TopElement)
             Dim topdic As System.Xml.XmlNode = TopElement.AppendChild(xml.CreateElement("dict"))
             For Each baseobj As KeyValuePair(Of String, Object) In Me
                 Dim basename As String = baseobj.Key
