@@ -61,59 +61,54 @@ Public Class prefs
     Public Sub Load(ByVal Path As String)
         'This is a slightly modified crashboard loading procedure.  In theory this code could appear in the PLISTClass but for
         'consistency I left it here.  This requires that you load your user data to a different plist than the CustomCrashboard data.
-        Try
-            If Path <> "" Then
-                ' The path is stored before the existence check, so a later Save creates the file
-                ' even when none exists yet. An empty path leaves the previous file unchanged.
-                File = Path
-                Dim info As System.IO.FileInfo = New System.IO.FileInfo(File)
-                If info.Exists Then
-                    Dim xml As New System.Xml.XmlDocument
-                    xml.XmlResolver = Nothing 'do not resolve external entities
-                    xml.Load(File) 'Loads the XML to memory
-                    ' A file with no root or an empty root makes root or root.FirstChild Nothing.
-                    ' The resulting exception reaches the caller and no preferences are loaded.
-                    Dim root As System.Xml.XmlNode = xml.DocumentElement 'finds the first child.  This can be any name because it was defined by the program.
-                    root = root.FirstChild 'technically this is the document frame, but keep loading until we get down to the end product configuration data.
-                    Dim children As System.Xml.XmlNodeList = root.ChildNodes 'this is the actual data.
-                    Dim a As Integer
-                    ' Entries are read as pairs: a key element followed by its typed value
-                    ' element. Every child node counts, so the dict must hold only those elements.
-                    ' An odd count makes children(a + 1) Nothing, and the exception that follows
-                    ' ends loading and reaches the caller; the entries read so far are kept.
-                    For a = 0 To children.Count - 1 Step 2
-                        Dim child As System.Xml.XmlNode = children(a)
-                        Dim childtype As System.Xml.XmlNode = children(a + 1)
-                        Select Case childtype.Name
-                            Case "boolean"
-                                ' The indexer overwrites any default added earlier with Add, so
-                                ' duplicate keys never throw. Keys missing from the file keep
-                                ' their defaults, because nothing is cleared first.
-                                Me(child.FirstChild.Value) = LoadBoolean(childtype)
-                            Case "integer"
-                                Me(child.FirstChild.Value) = LoadInteger(childtype)
-                            Case "string"
-                                Me(child.FirstChild.Value) = LoadString(childtype)
-                            Case "point"
-                                Me(child.FirstChild.Value) = LoadPoint(childtype)
-                            Case "liststring"
-                                Me(child.FirstChild.Value) = LoadListString(childtype)
-                            Case "listinteger"
-                                Me(child.FirstChild.Value) = LoadListInteger(childtype)
-                            Case "dictionarystring"
-                                Me(child.FirstChild.Value) = LoadDictionaryString(childtype)
-                            Case Else
-                                ' The message box does not stop the loop, so the remaining entries
-                                ' still load.
-                                MsgBox("Unknown Preference Type: " & childtype.Name)
-                        End Select
-                    Next
-                End If
+        If Path <> "" Then
+            ' The path is stored before the existence check, so a later Save creates the file
+            ' even when none exists yet. An empty path leaves the previous file unchanged.
+            File = Path
+            Dim info As System.IO.FileInfo = New System.IO.FileInfo(File)
+            If info.Exists Then
+                Dim xml As New System.Xml.XmlDocument
+                xml.XmlResolver = Nothing 'do not resolve external entities
+                xml.Load(File) 'Loads the XML to memory
+                ' A file with no root or an empty root makes root or root.FirstChild Nothing.
+                ' The resulting exception reaches the caller and no preferences are loaded.
+                Dim root As System.Xml.XmlNode = xml.DocumentElement 'finds the first child.  This can be any name because it was defined by the program.
+                root = root.FirstChild 'technically this is the document frame, but keep loading until we get down to the end product configuration data.
+                Dim children As System.Xml.XmlNodeList = root.ChildNodes 'this is the actual data.
+                Dim a As Integer
+                ' Entries are read as pairs: a key element followed by its typed value
+                ' element. Every child node counts, so the dict must hold only those elements.
+                ' An odd count makes children(a + 1) Nothing, and the exception that follows
+                ' ends loading and reaches the caller; the entries read so far are kept.
+                For a = 0 To children.Count - 1 Step 2
+                    Dim child As System.Xml.XmlNode = children(a)
+                    Dim childtype As System.Xml.XmlNode = children(a + 1)
+                    Select Case childtype.Name
+                        Case "boolean"
+                            ' The indexer overwrites any default added earlier with Add, so
+                            ' duplicate keys never throw. Keys missing from the file keep
+                            ' their defaults, because nothing is cleared first.
+                            Me(child.FirstChild.Value) = LoadBoolean(childtype)
+                        Case "integer"
+                            Me(child.FirstChild.Value) = LoadInteger(childtype)
+                        Case "string"
+                            Me(child.FirstChild.Value) = LoadString(childtype)
+                        Case "point"
+                            Me(child.FirstChild.Value) = LoadPoint(childtype)
+                        Case "liststring"
+                            Me(child.FirstChild.Value) = LoadListString(childtype)
+                        Case "listinteger"
+                            Me(child.FirstChild.Value) = LoadListInteger(childtype)
+                        Case "dictionarystring"
+                            Me(child.FirstChild.Value) = LoadDictionaryString(childtype)
+                        Case Else
+                            ' The message box does not stop the loop, so the remaining entries
+                            ' still load.
+                            MsgBox("Unknown Preference Type: " & childtype.Name)
+                    End Select
+                Next
             End If
-
-        Catch ex As Exception
-            Throw 'a later Save would otherwise overwrite the file with what was read so far
-        End Try
+        End If
 
     End Sub
 
