@@ -241,65 +241,65 @@ Public Class prefs
 
     'Save dictionary of string
     Private Sub SaveDictionaryString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Dictionary(Of String, String))
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("dictionarystring")) 'this is the key type
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("dictionarystring")) 'named after the value's type
         For Each basekey As KeyValuePair(Of String, String) In Value
             Dim basename As String = basekey.Key
             Dim baseval As String = basekey.Value
-            Dim el As System.Xml.XmlNode = keyrep.AppendChild(xml.CreateElement("key"))
+            Dim el As System.Xml.XmlNode = valuenode.AppendChild(xml.CreateElement("key"))
             el.AppendChild(xml.CreateTextNode(basename))
 
-            SaveString(keyrep, xml, baseval)
+            SaveString(valuenode, xml, baseval)
         Next
 
     End Sub
 
     'Save list Of string
     Private Sub SaveListString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal value As List(Of String))
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("liststring")) 'this is the key type
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("liststring")) 'named after the value's type
         For a As Integer = 0 To value.Count - 1
-            SaveString(keyrep, xml, value(a))
+            SaveString(valuenode, xml, value(a))
         Next
 
     End Sub
 
     'Save list Of integer
     Private Sub SaveListInteger(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal value As List(Of Integer))
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("listinteger")) 'this is the key type
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("listinteger")) 'named after the value's type
         For a As Integer = 0 To value.Count - 1
-            SaveInteger(keyrep, xml, value(a))
+            SaveInteger(valuenode, xml, value(a))
         Next
 
     End Sub
 
     'Generate a boolean saving
     Private Sub SaveBoolean(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Boolean)
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("boolean")) 'this is the key type
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("boolean")) 'named after the value's type
         If Value = True Then
-            keyrep.AppendChild(xml.CreateTextNode("true"))
+            valuenode.AppendChild(xml.CreateTextNode("true"))
         Else
-            keyrep.AppendChild(xml.CreateTextNode("false"))
+            valuenode.AppendChild(xml.CreateTextNode("false"))
         End If
     End Sub
 
     'generate an integer saving
     Private Sub SaveInteger(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Integer)
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("integer")) 'this is the key type
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("integer")) 'named after the value's type
         ' Str puts a leading space before non-negative numbers: 7 becomes " 7", while -7 becomes
         ' "-7". LoadInteger reads both back.
-        keyrep.AppendChild(xml.CreateTextNode(Str(Value)))
+        valuenode.AppendChild(xml.CreateTextNode(Str(Value)))
     End Sub
 
     'Generate a string saving
     Private Sub SaveString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As String)
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("string")) 'this is the key type
-        keyrep.AppendChild(xml.CreateTextNode(Value))
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("string")) 'named after the value's type
+        valuenode.AppendChild(xml.CreateTextNode(Value))
     End Sub
 
     'Generate a system.drawing.point saving
     Private Sub SavePoint(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Point)
-        Dim keyrep As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("point")) 'this is the key type
+        Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("point")) 'named after the value's type
         ' With values 10 and -5 this writes " 10,-5", which LoadPoint splits on the comma.
-        keyrep.AppendChild(xml.CreateTextNode(Str(Value.X) & "," & Str(Value.Y)))
+        valuenode.AppendChild(xml.CreateTextNode(Str(Value.X) & "," & Str(Value.Y)))
     End Sub
 
     'used with the older Classic crashboard.  Do not really want in the new crashboard.
