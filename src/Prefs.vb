@@ -242,9 +242,9 @@ Public Class prefs
     'Save dictionary of string
     Private Sub SaveDictionaryString(ByVal parent As System.Xml.XmlNode, ByVal xml As System.Xml.XmlDocument, ByVal Value As Dictionary(Of String, String))
         Dim valuenode As System.Xml.XmlNode = parent.AppendChild(xml.CreateElement("dictionarystring")) 'named after the value's type
-        For Each basekey As KeyValuePair(Of String, String) In Value
-            Dim basename As String = basekey.Key
-            Dim baseval As String = basekey.Value
+        For Each basepair As KeyValuePair(Of String, String) In Value
+            Dim basename As String = basepair.Key
+            Dim baseval As String = basepair.Value
             Dim el As System.Xml.XmlNode = valuenode.AppendChild(xml.CreateElement("key"))
             el.AppendChild(xml.CreateTextNode(basename))
 
