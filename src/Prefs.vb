@@ -206,8 +206,8 @@ Public Class prefs
                 ' The key is written before the value type is checked, and taken out again for a type
                 ' with no value element. Every key needs exactly one value element after it to keep
                 ' Load's pairing aligned.
-                Dim el1 As System.Xml.XmlNode = topdic.AppendChild(xml.CreateElement("key"))
-                el1.AppendChild(xml.CreateTextNode(basename))
+                Dim keynode As System.Xml.XmlNode = topdic.AppendChild(xml.CreateElement("key"))
+                keynode.AppendChild(xml.CreateTextNode(basename))
                 ' The match uses the runtime type name. List(Of Integer) shows up as
                 ' List`1[System.Int32], and any type not listed falls to the message box. A
                 ' Nothing value throws here, and Save has no Try.
@@ -230,7 +230,7 @@ Public Class prefs
                         SaveDictionaryString(topdic, xml, baseval)
                     Case Else
                         MsgBox("Unknown Preference Type: " & baseval.GetType.ToString)
-                        topdic.RemoveChild(el1)
+                        topdic.RemoveChild(keynode)
                 End Select
             Next
             ' This overwrites the whole file with the current contents. I/O errors reach the
@@ -245,8 +245,8 @@ Public Class prefs
         For Each basepair As KeyValuePair(Of String, String) In Value
             Dim basename As String = basepair.Key
             Dim baseval As String = basepair.Value
-            Dim el As System.Xml.XmlNode = valuenode.AppendChild(xml.CreateElement("key"))
-            el.AppendChild(xml.CreateTextNode(basename))
+            Dim keynode As System.Xml.XmlNode = valuenode.AppendChild(xml.CreateElement("key"))
+            keynode.AppendChild(xml.CreateTextNode(basename))
 
             SaveString(valuenode, xml, baseval)
         Next
