@@ -200,9 +200,9 @@ Public Class prefs
             TopElement.SetAttribute("version", "1.0")
             xml.AppendChild(TopElement)
             Dim topdic As System.Xml.XmlNode = TopElement.AppendChild(xml.CreateElement("dict"))
-            For Each baseobj As KeyValuePair(Of String, Object) In Me
-                Dim basename As String = baseobj.Key
-                Dim baseval As Object = baseobj.Value
+            For Each basepair As KeyValuePair(Of String, Object) In Me
+                Dim basename As String = basepair.Key
+                Dim baseval As Object = basepair.Value
                 ' The key is written before the value type is checked, and taken out again for a type
                 ' with no value element. Every key needs exactly one value element after it to keep
                 ' Load's pairing aligned.
