@@ -181,11 +181,11 @@ Public Class prefs
         Dim children As System.Xml.XmlNodeList = child.ChildNodes 'each child is a key value type string, or integer; then key name
         ' This pairing works like the top level: each key element is followed by a string element.
         For a As Integer = 0 To children.Count - 1 Step 2 'children are grouped into pairs using a modified step
-            Dim c1 As System.Xml.XmlNode = children(a) 'this is the key
-            Dim c2 As System.Xml.XmlNode = children(a + 1) 'this is the value
+            Dim keynode As System.Xml.XmlNode = children(a) 'this is the key
+            Dim valuenode As System.Xml.XmlNode = children(a + 1) 'this is the value
             ' A key element with no text has no FirstChild, so this throws and the whole Load
             ' stops.
-            val(c1.FirstChild.Value) = LoadString(c2)
+            val(keynode.FirstChild.Value) = LoadString(valuenode)
         Next
         Return val
     End Function
