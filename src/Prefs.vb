@@ -159,8 +159,7 @@ Public Class prefs
         Dim val As New List(Of String)
         Dim children As System.Xml.XmlNodeList = child.ChildNodes 'each child is a key value type boolean, integer, or string; then key name
         For a As Integer = 0 To children.Count - 1 Step 1 'children are grouped into pairs
-            Dim c1 As System.Xml.XmlNode = children(a)
-            val.Add(LoadString(c1))
+            val.Add(LoadString(children(a)))
         Next
         Return val
     End Function
@@ -169,8 +168,7 @@ Public Class prefs
         Dim val As New List(Of Integer)
         Dim children As System.Xml.XmlNodeList = child.ChildNodes 'each child is a key value type integer, or integer; then key name
         For a As Integer = 0 To children.Count - 1 Step 1 'children are grouped into pairs
-            Dim c1 As System.Xml.XmlNode = children(a)
-            val.Add(LoadInteger(c1))
+            val.Add(LoadInteger(children(a)))
         Next
         Return val
     End Function
