@@ -131,13 +131,13 @@ Public Class prefs
     End Function
     'Starting with the desired node runs through several quick evaluations to generate a point
     Private Function LoadPoint(ByVal child As System.Xml.XmlNode) As System.Drawing.Point
-        Dim a() As String = Split(LoadString(child), ",")
+        Dim parts() As String = Split(LoadString(child), ",")
         ' At least one comma is required. Empty or comma-free text gives (0,0), and any elements
         ' after the second are ignored.
-        If UBound(a) > 0 Then
+        If UBound(parts) > 0 Then
             ' CInt tolerates the leading spaces Str adds, so " 10, 20" gives (10,20). Non-numeric
             ' parts throw, which ends Load.
-            Return New Point(CInt(a(0)), CInt(a(1)))
+            Return New Point(CInt(parts(0)), CInt(parts(1)))
         Else
             Return New Point(0, 0)
         End If
